@@ -79,6 +79,56 @@ Public Class VRadioHUD
 
 #End Region
 
+    Public Sub New()
+        ' The scale and the handlers come first, so that a failed load can still show its message.
+        width_Coef = Game.Resolution.Width / 1680
+        height_Coef = Game.Resolution.Height / 1050
+        screenCenter = New Vector3(Game.Resolution.Width / 2, Game.Resolution.Height / 2, 0)
+        MouseFake_Pos = screenCenter
+        Interval = 50
+        AddHandler Tick, AddressOf general_tick
+        AddHandler PerFrameDrawing, AddressOf GraphicsEventHandler
+
+        Try
+            hkShowHUD = [Enum].Parse(GetType(Keys), settingsGetString("HUDKey", "Settings", "Q"))
+            XBoxControlKey = CShort(settingsGetString("XBoxControlKey", "Settings", "4"))
+            mouseSensitive = Val(settingsGetString("MouseSensitivity", "Settings", "1"))
+            bUseSounds = CBool(settingsGetString("UseSounds", "Settings", "True"))
+
+            Dim dir As String = Path.Combine("scripts", "VRadioHUD")
+            Dim art = Function(sFile As String) New Texture(File.ReadAllBytes(Path.Combine(dir, sFile)))
+            txtArrow = art("arrow.png")
+            texBackgroundHUD = art("background.png")
+            texNikoSel = art("niko_sel.png")
+            texLuisSel = art("luis_sel.png")
+            texJohnnySel = art("johnny_sel.png")
+            texBackground = Native.Function.Call(Of Integer)("GET_TEXTURE", Native.Function.Call(Of Integer)("LOAD_TXD", "VRadioHUD"), "vignette")
+
+            Dim sound = Function(sFile As String)
+                            Dim player As New SoundPlayer(Path.Combine(dir, sFile))
+                            player.Load()
+                            Return player
+                        End Function
+            soundToggle = sound("toggle.wav")
+            soundClick = sound("click.wav")
+            soundClickOff = sound("click_off.wav")
+
+            RadioList = New List(Of TRadio)
+            For i As Integer = 0 To CInt(settingsGetString("Stations", "Settings", "1")) - 1
+                Dim radio As New TRadio(settingsGetString("Name", "Radio" & i, ""), settingsGetString("ID", "Radio" & i, ""))
+                radio.loadImgTexture(Path.Combine(dir, settingsGetString("Icon", "Radio" & i, "")))
+                RadioList.Add(radio)
+            Next
+
+            playerModel = New Model("PLAYER")
+            myControl = New XControls()
+            myFont = New GTA.Font()
+            bModOK = True
+        Catch ex As Exception
+            msg("VRadioHUD: " & ex.Message, 3000)
+        End Try
+    End Sub
+
 #Region "IniFiles"
 
     Private Function settingsGetString(ByVal sOption As String, ByVal sCategory As String, ByVal sDefault As String) As String
