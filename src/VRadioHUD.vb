@@ -622,7 +622,7 @@ Public Class VRadioHUD
                 ' Time advances a fixed 20 per frame, not real time, so the default 3000 lasts 150
                 ' frames.
                 timeCount = timeCount + 20
-                drawTextWithEffect(e, sMsg, (x * height_Coef), 950)
+                drawTextWithEffect(e, sMsg, x, 950)
             End If
         End Sub
 
@@ -631,7 +631,7 @@ Public Class VRadioHUD
     Public Shared Sub drawTextWithEffect(ByVal e As GTA.GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double)
         ' The reference layout is 1680 wide. The band is centred at 840, and the text gets a black
         ' shadow offset by 2 px.
-        e.Graphics.DrawRectangle(840 * height_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Color.FromArgb(100, 0, 0, 0))
         e.Graphics.DrawText(text, (x + 2) * width_Coef, (y + 2) * height_Coef, Color.Black)
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, Color.FromArgb(255, 200, 200, 200))
     End Sub
