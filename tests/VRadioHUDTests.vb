@@ -1,4 +1,4 @@
-' The jobs of ../shared/jobs.md, each through VRadioHUD as the stand-in host creates it, from a fresh
+' What the script does, each through VRadioHUD as the stand-in host creates it, from a fresh
 ' copy of the shipped settings file and art. The host's state is shared, so these tests stay in one
 ' class, which xunit runs one test at a time.
 Public Class VRadioHUDTests
